@@ -188,7 +188,7 @@ Public Class FString
           xa += g.MeasureString(sr, i, t, sf).Width
 
         Loop
-        _TextWidth = xa - x
+        If ifp = 1 Then _TextWidth = xa - x
         ' After the measuring pass, the second pass draws, starting at the shifted xa.
         FormatDefault = True
 

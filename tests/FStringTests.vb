@@ -48,6 +48,19 @@ Public Class FStringTests
     Assert.InRange((r.Left + r.Right) / 2, X - 3, X + 3)
   End Sub
 
+  <Fact>
+  Public Sub TextWidth_is_the_same_for_every_alignment()
+    Dim fs As New FString
+    Render("x</BOLD/a/></TOP/2/>", fs)
+    Dim w As Single = fs.TextWidth
+    Assert.InRange(w, 20, 80)
+    For Each a As HorizontalAlignment In New HorizontalAlignment() {HorizontalAlignment.Center, HorizontalAlignment.Right}
+      fs.HorizontalAlignment = a
+      Render("x</BOLD/a/></TOP/2/>", fs)
+      Assert.Equal(w, fs.TextWidth)
+    Next
+  End Sub
+
   <Theory>
   <InlineData("xa</BOLDxa")>
   <InlineData("xa</BOLD/xa")>
