@@ -186,6 +186,7 @@ Public Class FString
             g.DrawString(sr, i, brush, xa, ya - FontBaseline)
           End If
           xa += g.MeasureString(sr, i, t, sf).Width
+          i.Dispose()
 
         Loop
         If ifp = 1 Then _TextWidth = xa - x
@@ -196,6 +197,7 @@ Public Class FString
 
     Catch
     End Try
+    sf.Dispose()
 
   End Sub
 
