@@ -32,7 +32,6 @@ Public Class FString
     Dim xa As Single = x                  ' Start x-koordinat
     Dim ya As Single = y                  ' Start y-koordinat
     Dim f As String                       ' Dele af samlet string
-    Dim ss As System.Drawing.SizeF        ' String længe/højde mm
     Dim pf As Boolean                     ' Vis font ændret flag
     Dim fs As Single                      ' Fontstørrelse
     Dim sos As Integer                    ' Sub/Superscript indeks
@@ -94,11 +93,10 @@ Public Class FString
 
           If sos <> -1 Then
 
-            ss = g.MeasureString(s1.Substring(0, sos), font, t, sf)
             If FormatDefault = True Then
               g.DrawString(s1.Substring(0, sos), font, brush, xa, ya - FontBaseline)
             End If
-            xa = xa + ss.Width
+            xa += g.MeasureString(s1.Substring(0, sos), font, t, sf).Width
 
           Else
 
